@@ -1,0 +1,154 @@
+Imports System.Text.RegularExpressions
+Imports WebWagon
+
+''' <summary>
+''' Keeps the include and exclude prefix lists, and the hosts whose robots.txt has already been
+''' read, for one crawler.
+''' </summary>
+Friend Class DataServices
+
+    Private m_qDomainNames As New Queue
+    Friend m_strIncludes() As String
+    Friend m_strExcludes() As String
+
+    Public Function IncludedURL(ByVal strURL As String) As Boolean
+
+        ' With no include list set, every URL counts as included.
+        If m_strIncludes Is Nothing Then
+            Return True
+        End If
+
+        Return PathMatches(strURL, m_strIncludes)
+
+    End Function
+
+    Public Function ExcludedURL(ByVal strDomainName As String, _
+                                ByVal strURL As String) As Boolean
+
+        ' Disallow rules are appended to the same exclude list the caller set, each prefixed with
+        ' this host, so they match only URLs on that host.
+        LoadRobotExcludes(strDomainName)
+
+        Return PathMatches(strURL, m_strExcludes)
+
+    End Function
+
+    Private Sub LoadRobotExcludes(ByVal strDomainName As String)
+
+        If KnownDomainName(strDomainName) Then
+            Exit Sub
+        End If
+
+        Dim pge As New WebWagon.HTMLPage()
+
+        Dim strRobots As String
+        Dim intLBound As Integer
+
+        If pge.LoadSource("http://" + strDomainName + "/robots.txt") Then
+
+            strRobots = pge.Source
+
+            If strRobots <> "" Then
+
+                ' Break robots.txt into User-agent sections
+
+                Dim strSections() As String
+                ' The first piece is the text before the first User-agent line. Matching ignores
+                ' case.
+                strSections = Regex.Split(strRobots, "User-agent:", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+
+                For intLBound = 0 To UBound(strSections)
+
+                    '    Do we have a user-agent "*" section?
+
+                    If Left(Trim(strSections(intLBound)), 1) = "*" Then
+
+                        '        Clean up section.
+
+                        Dim strSection As String
+                        Dim strDisallows() As Object
+
+                        '    remove User-agent: from section text
+                        strSection = Regex.Replace(strSections(intLBound), "\s*\*\s*", "") & vbCrLf
+                        '    remove comments from section text
+                        strSection = Regex.Replace(strSection, "#[^\n]*\n", "")
+                        '    and split section into Disallow: then preceding URL(s).
+                        strDisallows = Regex.Split(strSection, "Disallow:", RegexOptions.IgnoreCase)
+
+                        Dim intExcludesOld As Integer
+
+                        Dim intLLBound As Integer
+
+                        For intLLBound = 0 To UBound(strDisallows)
+
+                            ' Reallocate only if needed.
+
+                            If m_strExcludes Is Nothing Then
+                                intExcludesOld = 0
+                            Else
+                                intExcludesOld = UBound(m_strExcludes) + 1
+                            End If
+
+                            ' Removing all whitespace turns " /cgi-bin/ " into "/cgi-bin/". An
+                            ' empty "Disallow:" adds nothing.
+                            strDisallows(intLLBound) = Regex.Replace(CStr(strDisallows(intLLBound)), "\s", "")
+
+                            If strDisallows(intLLBound) <> "" Then
+
+                                ReDim Preserve m_strExcludes(intExcludesOld)
+
+                                m_strExcludes(intExcludesOld) = "http://" & strDomainName & strDisallows(intLLBound)
+
+                            End If
+
+                        Next
+
+                    End If
+
+                Next
+
+            End If
+
+            ' A host is recorded only after its robots.txt loads, so a host whose load failed is
+            ' tried again on its next link.
+            AddDomainName(strDomainName)
+
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' The Boolean is widened to Integer (True gives -1), and callers only test it as a condition.
+    ''' </summary>
+    Private Function KnownDomainName(ByVal strDomainName As String) As Integer
+        Return m_qDomainNames.Contains(strDomainName)
+    End Function
+
+    Public Sub AddDomainName(ByVal strDomainName As String)
+        m_qDomainNames.Enqueue(strDomainName)
+    End Sub
+
+    Private Function PathMatches(ByVal strItem As String, ByVal strList() As String) As Boolean
+        Dim BlnRetVal As Boolean
+        BlnRetVal = False
+        'Returns TRUE if strItem is in strList()
+        'starting at character 1.
+
+        If Not strList Is Nothing Then
+            'Move in to strings case-insensitively
+            'and heed possibility of empty string alot
+            Dim intLBound As Integer
+            If Not strList Is Nothing Then
+                For intLBound = 0 To UBound(strList)
+                    If StrComp((strList(intLBound)), Left(strItem, _
+                          Len(strList(intLBound))), vbTextCompare) = 0 Then
+                        BlnRetVal = True
+                        Exit For
+                    End If
+                Next ' intLBound
+            End If
+        End If
+        PathMatches = BlnRetVal
+    End Function
+
+End Class
