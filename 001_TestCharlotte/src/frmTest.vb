@@ -41,6 +41,7 @@ Partial Public Class frmTest
         m_wcSpider.CrawlURL(txtURL.Text)
 
         Cursor.Current = Cursors.Default
+        btnCrawlURL.Enabled() = True
         MessageBox.Show("Complete")
 
     End Sub

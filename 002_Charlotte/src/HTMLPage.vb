@@ -45,9 +45,9 @@ Public Class HTMLPage
             m_bNoFollow = False
             Dim intLBound As Integer
             For intLBound = 0 To UBound(strMetaTags)
-                ' The name test is case-sensitive and needs a double-quoted value. The content
-                ' words are found anywhere in the tag, in any case.
-                If Regex.IsMatch(strMetaTags(intLBound), "name\s*=\s*\""+robots") Then
+                ' The name test needs a double-quoted value. The name and the content words are
+                ' matched in any case, the content words anywhere in the tag.
+                If Regex.IsMatch(strMetaTags(intLBound), "name\s*=\s*\""+robots", RegexOptions.IgnoreCase) Then
                     If InStr(strMetaTags(intLBound), "noindex", vbTextCompare) > 0 Then
                         m_bNoIndex = True
                     End If
