@@ -69,9 +69,9 @@ Friend Class DataServices
                         Dim strDisallows() As Object
 
                         '    remove User-agent: from section text
-                        strSection = Regex.Replace(strSections(intLBound), "\s*\*\s*", "") & vbCrLf
+                        strSection = Regex.Replace(strSections(intLBound), "\s*\*[ \t]*", "") & vbCrLf
                         '    remove comments from section text
-                        strSection = Regex.Replace(strSection, "#[^\n]*\n", "")
+                        strSection = Regex.Replace(strSection, "#[^\n]*", "")
                         '    and split section into Disallow: then preceding URL(s).
                         strDisallows = Regex.Split(strSection, "Disallow:", RegexOptions.IgnoreCase)
 
@@ -79,7 +79,8 @@ Friend Class DataServices
 
                         Dim intLLBound As Integer
 
-                        For intLLBound = 0 To UBound(strDisallows)
+                        ' The first piece is the text before the first Disallow: line, and holds no rule.
+                        For intLLBound = 1 To UBound(strDisallows)
 
                             ' Reallocate only if needed.
 
@@ -89,9 +90,10 @@ Friend Class DataServices
                                 intExcludesOld = UBound(m_strExcludes) + 1
                             End If
 
-                            ' Removing all whitespace turns " /cgi-bin/ " into "/cgi-bin/". An
-                            ' empty "Disallow:" adds nothing.
-                            strDisallows(intLLBound) = Regex.Replace(CStr(strDisallows(intLLBound)), "\s", "")
+                            ' Only the rest of the Disallow: line is kept, so later Allow:, Sitemap: and
+                            ' other lines are dropped. Removing all whitespace turns " /cgi-bin/ " into
+                            ' "/cgi-bin/". An empty "Disallow:" adds nothing.
+                            strDisallows(intLLBound) = Regex.Replace(Regex.Replace(CStr(strDisallows(intLLBound)), "\n.*", "", RegexOptions.Singleline), "\s", "")
 
                             If strDisallows(intLLBound) <> "" Then
 

@@ -53,7 +53,7 @@ Public Class WebCrawler
     End Sub
 
     ''' <summary>
-    ''' This only sets Cancel, which is checked before each link is crawled.
+    ''' This only sets Cancel, which is checked before each link and each queued page is crawled.
     ''' </summary>
     Public Sub Dispose()
         Me.Cancel = True
@@ -99,7 +99,7 @@ Public Class WebCrawler
 
     Public Sub CrawlURL(ByVal URL As String)
         CrawlURL(URL, 0)
-        While m_qToDo.Count > 0
+        While m_qToDo.Count > 0 And Not m_bCancel
             URL = m_qToDo.Peek
             m_qToDo.Dequeue()
             CrawlURL(URL, 0)

@@ -82,10 +82,11 @@ Public Class WebCrawlerTests
     Public Sub RobotsTxtDisallowCountsOnlyUnderUserAgentStar()
         Using siteTest As New TestSite(Pages(
             "/robots.txt", "User-agent: other" & vbLf & "Disallow: /b/" & vbLf & vbLf &
-                           "User-agent: *" & vbLf & "Disallow: /a/ # private" & vbLf,
-            "/", "<a href=""a/x.html"">x</a> <a href=""b/y.html"">y</a>",
-            "/a/x.html", "X", "/b/y.html", "Y"))
-            Assert.Equal({"New / 0", "New /b/y.html 1"},
+                           "User-agent: *" & vbLf & "Crawl-delay: 1" & vbLf & "Disallow: /a/ # private" & vbLf &
+                           "Allow: /d/" & vbLf & "Disallow: /c/*" & vbLf & vbLf & "Sitemap: /sitemap.xml" & vbLf,
+            "/", "<a href=""a/x.html"">x</a> <a href=""b/y.html"">y</a> <a href=""c/z.html"">z</a> <a href=""d/w.html"">w</a>",
+            "/a/x.html", "X", "/b/y.html", "Y", "/c/z.html", "Z", "/d/w.html", "W"))
+            Assert.Equal({"New / 0", "New /b/y.html 1", "New /d/w.html 1"},
                          Sorted(Crawl(New WebCrawler(), siteTest).Where(Function(strLine) strLine.StartsWith("New"))))
         End Using
     End Sub
@@ -116,7 +117,7 @@ Public Class WebCrawlerTests
     End Sub
 
     <Fact>
-    Public Sub DisposeFromNewPageStopsBeforeTheNextLink()
+    Public Sub DisposeFromNewPageStopsBeforeTheNextLinkOrQueuedPage()
         Using siteTest As New TestSite(Pages(
             "/", "<a href=""one.html"">1</a> <a href=""two.html"">2</a>",
             "/one.html", "One", "/two.html", "Two"))
@@ -125,6 +126,17 @@ Public Class WebCrawlerTests
                 wcSpider.Dispose()
 
             Assert.Equal({"New / 0"}, Crawl(wcSpider, siteTest))
+        End Using
+
+        Using siteTest As New TestSite(Pages(
+            "/", "<a href=""one.html"">1</a> <a href=""two.html"">2</a>",
+            "/one.html", "One", "/two.html", "Two"))
+            Dim wcSpider As New WebCrawler()
+            wcSpider.MaxLevel = 0
+            AddHandler wcSpider.NewPage, Sub(URL As String, Page As HTMLPage, Level As Integer, ByRef NoFollow As Boolean) _
+                If URL <> siteTest.Root Then wcSpider.Dispose()
+
+            Assert.Equal(2, Crawl(wcSpider, siteTest).Where(Function(strLine) strLine.StartsWith("New")).Count())
         End Using
     End Sub
 
