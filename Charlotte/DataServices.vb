@@ -42,7 +42,7 @@ Friend Class DataServices
         Dim pge As New WebWagon.HTMLPage()
 
         Dim strRobots As String
-        Dim intLBound As Integer
+        Dim intIndex As Integer
 
         If pge.LoadSource("http://" + strDomainName + "/robots.txt") Then
 
@@ -57,11 +57,11 @@ Friend Class DataServices
                 ' case.
                 strSections = Regex.Split(strRobots, "User-agent:", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
-                For intLBound = 0 To UBound(strSections)
+                For intIndex = 0 To UBound(strSections)
 
                     '    Do we have a user-agent "*" section?
 
-                    If Left(Trim(strSections(intLBound)), 1) = "*" Then
+                    If Left(Trim(strSections(intIndex)), 1) = "*" Then
 
                         '        Clean up section.
 
@@ -69,7 +69,7 @@ Friend Class DataServices
                         Dim strDisallows() As Object
 
                         '    remove User-agent: from section text
-                        strSection = Regex.Replace(strSections(intLBound), "\s*\*[ \t]*", "") & vbCrLf
+                        strSection = Regex.Replace(strSections(intIndex), "\s*\*[ \t]*", "") & vbCrLf
                         '    remove comments from section text
                         strSection = Regex.Replace(strSection, "#[^\n]*", "")
                         '    and split section into Disallow: then preceding URL(s).
@@ -77,10 +77,10 @@ Friend Class DataServices
 
                         Dim intExcludesOld As Integer
 
-                        Dim intLLBound As Integer
+                        Dim intDisallowIndex As Integer
 
                         ' The first piece is the text before the first Disallow: line, and holds no rule.
-                        For intLLBound = 1 To UBound(strDisallows)
+                        For intDisallowIndex = 1 To UBound(strDisallows)
 
                             ' Reallocate only if needed.
 
@@ -93,13 +93,13 @@ Friend Class DataServices
                             ' Only the rest of the Disallow: line is kept, so later Allow:, Sitemap: and
                             ' other lines are dropped. Removing all whitespace turns " /cgi-bin/ " into
                             ' "/cgi-bin/". An empty "Disallow:" adds nothing.
-                            strDisallows(intLLBound) = Regex.Replace(Regex.Replace(CStr(strDisallows(intLLBound)), "\n.*", "", RegexOptions.Singleline), "\s", "")
+                            strDisallows(intDisallowIndex) = Regex.Replace(Regex.Replace(CStr(strDisallows(intDisallowIndex)), "\n.*", "", RegexOptions.Singleline), "\s", "")
 
-                            If strDisallows(intLLBound) <> "" Then
+                            If strDisallows(intDisallowIndex) <> "" Then
 
                                 ReDim Preserve m_strExcludes(intExcludesOld)
 
-                                m_strExcludes(intExcludesOld) = "http://" & strDomainName & strDisallows(intLLBound)
+                                m_strExcludes(intExcludesOld) = "http://" & strDomainName & strDisallows(intDisallowIndex)
 
                             End If
 
@@ -131,26 +131,26 @@ Friend Class DataServices
     End Sub
 
     Private Function PathMatches(ByVal strItem As String, ByVal strList() As String) As Boolean
-        Dim BlnRetVal As Boolean
-        BlnRetVal = False
+        Dim bRetVal As Boolean
+        bRetVal = False
         'Returns TRUE if strItem is in strList()
         'starting at character 1.
 
         If Not strList Is Nothing Then
             'Move in to strings case-insensitively
             'and heed possibility of empty string alot
-            Dim intLBound As Integer
+            Dim intIndex As Integer
             If Not strList Is Nothing Then
-                For intLBound = 0 To UBound(strList)
-                    If StrComp((strList(intLBound)), Left(strItem, _
-                          Len(strList(intLBound))), vbTextCompare) = 0 Then
-                        BlnRetVal = True
+                For intIndex = 0 To UBound(strList)
+                    If StrComp((strList(intIndex)), Left(strItem, _
+                          Len(strList(intIndex))), vbTextCompare) = 0 Then
+                        bRetVal = True
                         Exit For
                     End If
-                Next ' intLBound
+                Next ' intIndex
             End If
         End If
-        PathMatches = BlnRetVal
+        PathMatches = bRetVal
     End Function
 
 End Class

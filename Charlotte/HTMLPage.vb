@@ -43,15 +43,15 @@ Public Class HTMLPage
         Else
             m_bNoIndex = False
             m_bNoFollow = False
-            Dim intLBound As Integer
-            For intLBound = 0 To UBound(strMetaTags)
+            Dim intIndex As Integer
+            For intIndex = 0 To UBound(strMetaTags)
                 ' The name test needs a double-quoted value. The name and the content words are
                 ' matched in any case, the content words anywhere in the tag.
-                If Regex.IsMatch(strMetaTags(intLBound), "name\s*=\s*\""+robots", RegexOptions.IgnoreCase) Then
-                    If InStr(strMetaTags(intLBound), "noindex", vbTextCompare) > 0 Then
+                If Regex.IsMatch(strMetaTags(intIndex), "name\s*=\s*\""+robots", RegexOptions.IgnoreCase) Then
+                    If InStr(strMetaTags(intIndex), "noindex", vbTextCompare) > 0 Then
                         m_bNoIndex = True
                     End If
-                    If InStr(strMetaTags(intLBound), "nofollow", vbTextCompare) > 0 Then
+                    If InStr(strMetaTags(intIndex), "nofollow", vbTextCompare) > 0 Then
                         m_bNoFollow = True
                     End If
                 End If

@@ -149,18 +149,18 @@ Public Class WebCrawler
 
                         RaiseEvent Queuing(URL, Level, strHRefs)
 
-                        Dim intLBound As Integer
-                        For intLBound = 0 To UBound(strHRefs)
+                        Dim intIndex As Integer
+                        For intIndex = 0 To UBound(strHRefs)
                             If m_bCancel Then
                                 ' Leaving here skips PageComplete for this page.
                                 Exit Sub
                             End If
                             If Level <= m_intMaxLevel Then
-                                CrawlURL(strHRefs(intLBound), Level)
+                                CrawlURL(strHRefs(intIndex), Level)
                             Else
-                                m_qToDo.Enqueue(strHRefs(intLBound))
+                                m_qToDo.Enqueue(strHRefs(intIndex))
                             End If
-                        Next 'intLBound
+                        Next 'intIndex
                     End If
 
                 End If
@@ -187,13 +187,13 @@ Public Class WebCrawler
                         ByVal strHRefs() As String) As String()
 
         Dim strRetVal() As String
-        Dim intLBound As Integer
+        Dim intIndex As Integer
         Dim intCountFound As Integer
 
-        For intLBound = 0 To UBound(strHRefs)
-            If WeWannaCrawl(strDomainName, strHRefs(intLBound)) Then
+        For intIndex = 0 To UBound(strHRefs)
+            If WeWannaCrawl(strDomainName, strHRefs(intIndex)) Then
                 ReDim Preserve strRetVal(intCountFound)
-                strRetVal(intCountFound) = strHRefs(intLBound)
+                strRetVal(intCountFound) = strHRefs(intIndex)
                 intCountFound += 1
             End If
         Next
@@ -211,7 +211,7 @@ Public Class WebCrawler
             Dim intRand As Integer
             Dim oT As Object
 
-            For intLBound = 0 To UBound(strRetVal)
+            For intIndex = 0 To UBound(strRetVal)
                 ' With 5 URLs, Int(5 * Rnd) falls in 0..4, since Rnd is below 1.
                 intRand = Int((UBound(strRetVal) - LBound(strRetVal) + 1) * Rnd() + 0)
                 While bFlagged(intRand)
@@ -219,8 +219,8 @@ Public Class WebCrawler
                 End While
                 bFlagged(intRand) = True '(So we don't select that one again and lose other.)
                 '  Swap.
-                oT = strRetVal(intLBound)
-                strRetVal(intLBound) = strRetVal(intRand)
+                oT = strRetVal(intIndex)
+                strRetVal(intIndex) = strRetVal(intRand)
                 strRetVal(intRand) = CStr(oT)
             Next
             '  Done shuffling.
@@ -277,8 +277,8 @@ Public Class WebCrawler
 
     End Function
 
-    Private Function ExcludedPath(ByVal StrDomainName As String, ByVal strURL As String) As Boolean
-        Return m_dsWebLex.ExcludedURL(StrDomainName, strURL)
+    Private Function ExcludedPath(ByVal strDomainName As String, ByVal strURL As String) As Boolean
+        Return m_dsWebLex.ExcludedURL(strDomainName, strURL)
     End Function
 
     Private Sub m_pgeCurrent_LoadStatus(ByVal URL As String, _

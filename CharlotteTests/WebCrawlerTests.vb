@@ -9,8 +9,8 @@ Public Class WebCrawlerTests
 
     Private Shared Function Pages(ByVal ParamArray PathsAndPages() As String) As Dictionary(Of String, String)
         Dim dicPages As New Dictionary(Of String, String)
-        For intLBound As Integer = 0 To UBound(PathsAndPages) Step 2
-            dicPages(PathsAndPages(intLBound)) = PathsAndPages(intLBound + 1)
+        For intIndex As Integer = 0 To UBound(PathsAndPages) Step 2
+            dicPages(PathsAndPages(intIndex)) = PathsAndPages(intIndex + 1)
         Next
         Return dicPages
     End Function
