@@ -66,7 +66,7 @@ Friend Class DataServices
                         '        Clean up section.
 
                         Dim strSection As String
-                        Dim strDisallows() As Object
+                        Dim strDisallows() As String
 
                         '    remove User-agent: from section text
                         strSection = Regex.Replace(strSections(intIndex), "\s*\*[ \t]*", "") & vbCrLf
@@ -93,7 +93,7 @@ Friend Class DataServices
                             ' Only the rest of the Disallow: line is kept, so later Allow:, Sitemap: and
                             ' other lines are dropped. Removing all whitespace turns " /cgi-bin/ " into
                             ' "/cgi-bin/". An empty "Disallow:" adds nothing.
-                            strDisallows(intDisallowIndex) = Regex.Replace(Regex.Replace(CStr(strDisallows(intDisallowIndex)), "\n.*", "", RegexOptions.Singleline), "\s", "")
+                            strDisallows(intDisallowIndex) = Regex.Replace(Regex.Replace(strDisallows(intDisallowIndex), "\n.*", "", RegexOptions.Singleline), "\s", "")
 
                             If strDisallows(intDisallowIndex) <> "" Then
 
@@ -119,10 +119,7 @@ Friend Class DataServices
 
     End Sub
 
-    ''' <summary>
-    ''' The Boolean is widened to Integer (True gives -1), and callers only test it as a condition.
-    ''' </summary>
-    Private Function KnownDomainName(ByVal strDomainName As String) As Integer
+    Private Function KnownDomainName(ByVal strDomainName As String) As Boolean
         Return m_qDomainNames.Contains(strDomainName)
     End Function
 
@@ -140,15 +137,13 @@ Friend Class DataServices
             'Move in to strings case-insensitively
             'and heed possibility of empty string alot
             Dim intIndex As Integer
-            If Not strList Is Nothing Then
-                For intIndex = 0 To UBound(strList)
-                    If StrComp((strList(intIndex)), Left(strItem, _
-                          Len(strList(intIndex))), vbTextCompare) = 0 Then
-                        bRetVal = True
-                        Exit For
-                    End If
-                Next ' intIndex
-            End If
+            For intIndex = 0 To UBound(strList)
+                If StrComp(strList(intIndex), Left(strItem, _
+                      Len(strList(intIndex))), vbTextCompare) = 0 Then
+                    bRetVal = True
+                    Exit For
+                End If
+            Next ' intIndex
         End If
         PathMatches = bRetVal
     End Function

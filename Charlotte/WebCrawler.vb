@@ -209,7 +209,7 @@ Public Class WebCrawler
 
             Dim bFlagged(UBound(strRetVal)) As Boolean
             Dim intRand As Integer
-            Dim oT As Object
+            Dim strSwap As String
 
             For intIndex = 0 To UBound(strRetVal)
                 ' With 5 URLs, Int(5 * Rnd) falls in 0..4, since Rnd is below 1.
@@ -219,9 +219,9 @@ Public Class WebCrawler
                 End While
                 bFlagged(intRand) = True '(So we don't select that one again and lose other.)
                 '  Swap.
-                oT = strRetVal(intIndex)
+                strSwap = strRetVal(intIndex)
                 strRetVal(intIndex) = strRetVal(intRand)
-                strRetVal(intRand) = CStr(oT)
+                strRetVal(intRand) = strSwap
             Next
             '  Done shuffling.
         End If

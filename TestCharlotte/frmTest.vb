@@ -32,7 +32,7 @@ Partial Public Class frmTest
     Private Sub btnCrawlURL_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCrawlURL.Click
 
         ' Disabling the button stops DoEvents from letting a second click start another crawl.
-        btnCrawlURL.Enabled() = False
+        btnCrawlURL.Enabled = False
         Cursor.Current = Cursors.AppStarting
         lstQueue.Items.Clear()
 
@@ -41,7 +41,7 @@ Partial Public Class frmTest
         m_wcSpider.CrawlURL(txtURL.Text)
 
         Cursor.Current = Cursors.Default
-        btnCrawlURL.Enabled() = True
+        btnCrawlURL.Enabled = True
         MessageBox.Show("Complete")
 
     End Sub
@@ -63,7 +63,6 @@ Partial Public Class frmTest
 
         Dim nSize As Integer = 0
         Dim aryWorking() As String
-        Dim aryResult() As String
 
         While Not EOF(nFN)
             Dim str As String = Trim(LineInput(nFN))
@@ -76,11 +75,9 @@ Partial Public Class frmTest
             End If
         End While
 
-        aryResult = aryWorking
-
         FileClose(nFN)
 
-        Return aryResult
+        Return aryWorking
 
     End Function
 
